@@ -179,7 +179,7 @@ Namespace Warehouses
                 Dim currentDateTime = Now '         Cache current date and time
 
                 ' Store file into TMP folder
-                Dim masterDataFilename = Path.Combine(Me(configurationIndex, "PATH_DEST"), "tmp", $"{MasterDataFileName}.xml")
+                Dim masterDataFilename = Path.Combine(Me(configurationIndex, "PATH_DEST"), "tmp", $"{Stopa.MasterDataFileName}.xml")
 
                 'if the last write date is configured, take that date
                 If Me(configurationIndex, "LASTWRITE").Trim.Length > 0 Then
