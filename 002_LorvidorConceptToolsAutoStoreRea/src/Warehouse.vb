@@ -468,7 +468,7 @@ Public MustInherit Class Warehouse
                 insCommand.Columns.Add("ARINV", Date.Now)
                 insCommand.Columns.Add("ARDES", desart)
                 ' The short description is cut to 100 characters.
-                insCommand.Columns.Add("ARCDR", String.Format("{0} - {1})", cdart, desart).Left(100))
+                insCommand.Columns.Add("ARCDR", String.Format("{0} - {1}", cdart, desart).Left(100))
                 insCommand.Columns.Add("ARSD2", True)
                 insCommand.Columns.Add("ARCLA", "LM")
                 insCommand.Columns.Add("ARUMS", "KG")

@@ -60,6 +60,25 @@ Public MustInherit Class StandInTest
         Return output.ToString()
     End Function
 
+    ''' <summary>The material S235 (7.85 kg/dm3) and its 3 mm sheet S235-3 in format 1000X2000, external code ID1.</summary>
+    Protected Sub Sheet(Optional description As String = "SHEET S235 3 MM")
+        Sql("INSERT INTO TAB_MAT (CDMAT, MADES, MAPSP) VALUES ('S235', 'STEEL S235', 7.85)")
+        Sql("INSERT INTO A01_ART_ICO (CDART, ARDES, ARMAT, ARDMZ, ARLAM) VALUES ('S235-3', @p0, 'S235', 3, 1)", description)
+        Sql("INSERT INTO A01_ART_FMT (CDART, CDFMT, LMDMX, LMDMY, LMCOE, DTINS) VALUES ('S235-3', '1000X2000', 1000, 2000, 'ID1', '2026-01-01 00:00:00')")
+    End Sub
+
+    ''' <summary>A location of the store, and a stock row of the sheet S235-3 on it.</summary>
+    Protected Sub Stock(store As String, location As String, quantity As Integer, Optional automatic As Boolean = True)
+        Sql("INSERT OR IGNORE INTO A01_UBI_MAG (CDUBI, CDMAG, UBAUT) VALUES (@p0, @p1, @p2)", location, store, automatic)
+        Sql("INSERT INTO A01_ART_SAU (TPMAG, CDMAG, CDART, CDFMT, CDUBI, SQLAV, SUGIA) VALUES ('M', @p0, 'S235-3', '1000X2000', @p1, -1, @p2)", store, location, quantity)
+    End Sub
+
+    ''' <summary>The store's stock rows as "location article format quantity lot", by location.</summary>
+    Protected Function Stocks(store As String) As String()
+        Return Sql("SELECT CDUBI, CDART, CDFMT, SUGIA, CDDET FROM A01_ART_SAU WHERE CDMAG = @p0 ORDER BY CDUBI", store).
+            Rows.Cast(Of DataRow).Select(Function(row) String.Join(" ", row.ItemArray).TrimEnd()).ToArray()
+    End Function
+
     Protected Function LastSync(firm As String, machine As String) As String
         Dim rows = Sql("SELECT CFVAL FROM SYS_CFG WHERE KEYCF = @p0 AND CDAZI = @p1", "MACHINELINK_LASTSYNC_" & machine, firm).Rows
         Return If(rows.Count = 0, Nothing, rows(0)(0).ToString())

@@ -175,8 +175,8 @@ Namespace Warehouses
                         End If
 
                         If Not GetSheetInfo(firmCode, "", sheetCode, dimensioniCommesse, False) Then
-                            ' Example: 1000 × 2000 × 3 × 7.85 / 100000 = 471.
-                            Dim area As Double = lato * lung * spessore * dns / 100000
+                            ' Millimetres and kg/dm3: 1000 × 2000 × 3 × 7.85 / 1000000 = 47.1 kg.
+                            Dim area As Double = lato * lung * spessore * dns / 1000000
                             Dim sheetDescription As String = $"{matCode}-{lato}x{lung}x{spessore}"
                             If Not CreateSheetFormat(firmCode, sheetCode, lato, lung, dimensioniCommesse, matDesc, area, sheetDescription, WarehouseName, "") Then
                                 Continue For
