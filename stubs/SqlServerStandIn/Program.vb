@@ -33,12 +33,13 @@ Public Module Program
         Directory.CreateDirectory(dataFolder)
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
-        Task.Run(Sub()
-                     Do
-                         Dim client = listener.AcceptTcpClient()
-                         Task.Run(Sub() Serve(client, dataFolder))
-                     Loop
-                 End Sub)
+        ' Each connection blocks a thread of its own while the client keeps it (pooled) open.
+        Task.Factory.StartNew(Sub()
+                                  Do
+                                      Dim client = listener.AcceptTcpClient()
+                                      Task.Factory.StartNew(Sub() Serve(client, dataFolder), TaskCreationOptions.LongRunning)
+                                  Loop
+                              End Sub, TaskCreationOptions.LongRunning)
         Return CType(listener.LocalEndpoint, IPEndPoint).Port
     End Function
 
