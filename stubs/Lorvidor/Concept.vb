@@ -103,46 +103,52 @@ Namespace Concept.Database.SqlBuilder
 
     End Class
 
-    Public Class Insert
+    ''' <summary>A command on one table of the firm, with the columns' values as parameters.</summary>
+    Public MustInherit Class TableCommand
 
-        Private ReadOnly _table As String
+        Protected ReadOnly Table As String
         Private ReadOnly _handler As SqlHandler
         Private ReadOnly _firm As String
 
         Public ReadOnly Property Columns As New Dictionary(Of String, Object)
 
-        Public Sub New(table As String, handler As SqlHandler, firm As String)
-            _table = table
+        Protected Sub New(table As String, handler As SqlHandler, firm As String)
+            Me.Table = table
             _handler = handler
             _firm = firm
         End Sub
 
-        ''' <summary>Returns the rows affected.</summary>
-        Public Function Execute() As Integer
-            Dim sql = $"INSERT INTO {_table} ({String.Join(", ", Columns.Keys)}) VALUES (@{String.Join(", @", Columns.Keys)})"
+        ''' <summary>Runs the SQL on the ERP database and returns the rows affected.</summary>
+        Protected Function Run(sql As String) As Integer
             Return _handler.Run(Helper.ReplaceFirm(sql, _firm), Columns.ToDictionary(Function(c) "@" & c.Key, Function(c) c.Value), Function(command) command.ExecuteNonQuery())
         End Function
 
     End Class
 
-    Public Class Update
-
-        Private ReadOnly _table As String
-        Private ReadOnly _handler As SqlHandler
-        Private ReadOnly _firm As String
-
-        Public ReadOnly Property Columns As New Dictionary(Of String, Object)
+    Public Class Insert
+        Inherits TableCommand
 
         Public Sub New(table As String, handler As SqlHandler, firm As String)
-            _table = table
-            _handler = handler
-            _firm = firm
+            MyBase.New(table, handler, firm)
+        End Sub
+
+        ''' <summary>Returns the rows affected.</summary>
+        Public Function Execute() As Integer
+            Return Run($"INSERT INTO {Table} ({String.Join(", ", Columns.Keys)}) VALUES (@{String.Join(", @", Columns.Keys)})")
+        End Function
+
+    End Class
+
+    Public Class Update
+        Inherits TableCommand
+
+        Public Sub New(table As String, handler As SqlHandler, firm As String)
+            MyBase.New(table, handler, firm)
         End Sub
 
         ''' <summary>Sets the columns on the rows that the where clause selects, after putting the values into it.</summary>
         Public Function Execute(where As String, ParamArray values As Object()) As Integer
-            Dim sql = $"UPDATE {_table} SET {String.Join(", ", Columns.Keys.Select(Function(c) $"{c} = @{c}"))} {String.Format(where, values)}"
-            Return _handler.Run(Helper.ReplaceFirm(sql, _firm), Columns.ToDictionary(Function(c) "@" & c.Key, Function(c) c.Value), Function(command) command.ExecuteNonQuery())
+            Return Run($"UPDATE {Table} SET {String.Join(", ", Columns.Keys.Select(Function(c) $"{c} = @{c}"))} {String.Format(where, values)}")
         End Function
 
     End Class

@@ -175,19 +175,15 @@ Public Module Program
                     If values.ContainsKey(name) Then command.Parameters.AddWithValue(name, If(values(name), DBNull.Value))
                 Next
                 Using reader = command.ExecuteReader()
-                    If reader.FieldCount = 0 Then
-                        w.Write(Done(final, &H10, Math.Max(reader.RecordsAffected, 0)))
-                    Else
-                        WriteResult(w, reader)
-                        w.Write(final) : w.Write(CUShort(&H10)) : w.Write(CUShort(0)) : w.Write(CLng(0))
-                    End If
+                    Dim count = If(reader.FieldCount = 0, Math.Max(reader.RecordsAffected, 0), WriteResult(w, reader))
+                    w.Write(Done(final, &H10, count))
                 End Using
             End Using
         Catch ex As Exception
             out.SetLength(0)
             Dim text = Encoding.Unicode.GetBytes(ex.Message)
             ' ERROR: number 50000, state 1, class 16, message, server, procedure, line
-            w.Write(CByte(&HAA)) : w.Write(CUShort(16 + text.Length)) : w.Write(50000) : w.Write(CByte(1)) : w.Write(CByte(16))
+            w.Write(CByte(&HAA)) : w.Write(CUShort(14 + text.Length)) : w.Write(50000) : w.Write(CByte(1)) : w.Write(CByte(16))
             w.Write(CUShort(text.Length / 2)) : w.Write(text) : w.Write(CByte(0)) : w.Write(CByte(0)) : w.Write(1)
             w.Write(Done(final, 2, 0))
         End Try
@@ -237,10 +233,10 @@ Public Module Program
     End Function
 
     ''' <summary>
-    ''' COLMETADATA, then a ROW for each row. A column is int or bigint when all its values are
-    ''' integers, float when they are numbers, and nvarchar otherwise.
+    ''' COLMETADATA, then a ROW for each row; returns the row count. A column is int or bigint
+    ''' when all its values are integers, float when they are numbers, and nvarchar otherwise.
     ''' </summary>
-    Private Sub WriteResult(w As BinaryWriter, reader As SqliteDataReader)
+    Private Function WriteResult(w As BinaryWriter, reader As SqliteDataReader) As Integer
         Dim rows As New List(Of Object())
         Do While reader.Read()
             Dim row(reader.FieldCount - 1) As Object
@@ -291,7 +287,8 @@ Public Module Program
                 End Select
             Next
         Next
-    End Sub
+        Return rows.Count
+    End Function
 
     ''' <summary>
     ''' T-SQL to SQLite: "dbo." goes, and DELETE alias FROM table alias [JOIN ...] WHERE ... deletes
