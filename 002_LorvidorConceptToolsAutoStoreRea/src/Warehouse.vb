@@ -191,9 +191,8 @@ Public MustInherit Class Warehouse
                 ubis &= "@UBI" & loop1.ToString & ","
             Next
             ' This drops the trailing comma, so three codes give "@UBI0,@UBI1,@UBI2". An empty
-            ' list makes Substring throw, and the method then logs and returns False without
-            ' deleting anything.
-            ubis = ubis.Substring(0, ubis.Length - 1)
+            ' list gives "", and then no row is kept.
+            ubis = ubis.TrimEnd(","c)
             query.Sql.AppendLine("DELETE SAU ")
             query.Sql.AppendLine("FROM   A01_ART_SAU SAU")
             query.Sql.AppendLine("WHERE  SAU.CDMAG = @CDMAG")
@@ -203,7 +202,9 @@ Public MustInherit Class Warehouse
             End If
             ' Rows whose location is in the given list are kept. Every other row matching
             ' store, type and prefix is removed.
-            query.Sql.AppendLine("AND  SAU.CDUBI NOT IN (" & ubis & ")")
+            If ubis.Length > 0 Then
+                query.Sql.AppendLine("AND  SAU.CDUBI NOT IN (" & ubis & ")")
+            End If
 
             query.Parameters.Add("@CDMAG", cdmag)
             query.Parameters.Add("@TPMAG", tpmag)

@@ -56,6 +56,19 @@ Public Class StopaTests
     End Sub
 
     <Fact>
+    Public Sub ReadOfAStockFileWithNoStockEmptiesThePrefixedLocations()
+        Stock("M1", "SA01", 3)
+        Stock("M1", "T01", 7)
+        Stopa("01_READ=1")
+        StockFile("stock.xml")
+
+        Dim log = Run()
+
+        Assert.DoesNotContain("Error", log)
+        Assert.Equal({"T01 S235-3 1000X2000 7"}, Stocks("M1"))
+    End Sub
+
+    <Fact>
     Public Sub ReadTakesTheCertificateAsLotWhenAsked()
         Sheet()
         Sql("INSERT INTO A01_COL_ATE (CDCOL, CLCOL) VALUES ('C1', 'LOT1')")
