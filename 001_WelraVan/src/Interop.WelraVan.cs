@@ -231,7 +231,7 @@ namespace WelraVan
             // attribute on __xnDialogs. If the container has no such point, it returns a failure
             // HRESULT, and interop raises that as an exception before any state is changed.
             this.m_ConnectionPointContainer.FindConnectionPoint(ref g, out result);
-            this.m_ConnectionPoint = ((System.Runtime.InteropServices.ComTypes.IConnectionPoint)(result));
+            this.m_ConnectionPoint = result;
             // The helper list is created only together with a connection point. Callers use
             // "m_ConnectionPoint == null" to mean that both still need to be built.
             this.m_aEventSinkHelpers = new System.Collections.ArrayList();
@@ -803,7 +803,7 @@ namespace WelraVan
             // in byte form. The byte array has to stay in step with the Guid attribute on
             // __xnTimer.
             this.m_ConnectionPointContainer.FindConnectionPoint(ref g, out result);
-            this.m_ConnectionPoint = ((System.Runtime.InteropServices.ComTypes.IConnectionPoint)(result));
+            this.m_ConnectionPoint = result;
             // The list and the connection point live and die together. Remove nulls both of them
             // when it drops the last helper.
             this.m_aEventSinkHelpers = new System.Collections.ArrayList();
