@@ -32,12 +32,12 @@ Public MustInherit Class Warehouse
     ''' Returns [default] when either the index or the setting is missing. Setting names match
     ''' case-sensitively, because the dictionaries use the default string comparer.
     ''' </summary>
-    Default Protected ReadOnly Property [ReadConfig](ByVal index As Integer, ByVal configName As String, Optional ByVal [default] As String = "") As String
+    Default Protected ReadOnly Property ReadConfig(ByVal index As Integer, ByVal configName As String, Optional ByVal [default] As String = "") As String
         Get
-            Dim _config As Dictionary(Of String, String) = Nothing
-            If Me._config.TryGetValue(index, _config) Then
+            Dim config As Dictionary(Of String, String) = Nothing
+            If _config.TryGetValue(index, config) Then
                 Dim value As String = ""
-                If _config.TryGetValue(configName, value) Then
+                If config.TryGetValue(configName, value) Then
                     Return value
                 End If
             End If
@@ -89,10 +89,10 @@ Public MustInherit Class Warehouse
                             ' Keys have the form AUTOSTOREREADER_<name>_NN_<setting>. The two
                             ' characters right after the name prefix are the index, so with
                             ' name ABC, "AUTOSTOREREADER_ABC_03_PATH" gives index 3.
-                            Dim kindex As Integer = Convert.ToInt32(conf.Substring(("AUTOSTOREREADER_" & _Name & "_").Length, 2))
+                            Dim kindex As Integer = Convert.ToInt32(conf.Substring((PluginPrefix & "_").Length, 2))
                             ' The setting name starts after the prefix plus the three
                             ' characters "NN_", so the same key gives "PATH".
-                            Dim key As String = conf.Substring(("AUTOSTOREREADER_" & _Name & "_00_").Length)
+                            Dim key As String = conf.Substring((PluginPrefix & "_00_").Length)
                             ' Grouping depends on ORDER BY KEYCF. The zero-padded index keeps
                             ' all rows of one index next to each other, so each index gets a
                             ' new dictionary exactly once and Add never meets an index already
@@ -186,9 +186,9 @@ Public MustInherit Class Warehouse
         Try
             Dim query As New Database.SqlBuilder.Query(SqlHandler)
             Dim ubis As String = ""
-            Dim loop1 As Integer = 0
-            For loop1 = 0 To cdubi.Count - 1
-                ubis &= "@UBI" & loop1.ToString & ","
+            Dim index As Integer = 0
+            For index = 0 To cdubi.Count - 1
+                ubis &= "@UBI" & index.ToString & ","
             Next
             ' This drops the trailing comma, so three codes give "@UBI0,@UBI1,@UBI2". An empty
             ' list gives "", and then no row is kept.
@@ -209,12 +209,12 @@ Public MustInherit Class Warehouse
             query.Parameters.Add("@CDMAG", cdmag)
             query.Parameters.Add("@TPMAG", tpmag)
             query.Parameters.Add("@PREFIXUBI", prefixUbi & "%")
-            loop1 = 0
+            index = 0
             ' Parameter names must count from 0 in the same order as the placeholder list
             ' built above.
             For Each ubi As String In cdubi
-                query.Parameters.Add("@UBI" & loop1, ubi)
-                loop1 = loop1 + 1
+                query.Parameters.Add("@UBI" & index, ubi)
+                index = index + 1
             Next
             query.Execute(azi)
 
@@ -296,23 +296,23 @@ Public MustInherit Class Warehouse
                     End If
                     updCommand.Execute("WHERE RECORD_ID = {0}", id)
                 Else
-                    Dim inserCom As New Database.SqlBuilder.Insert("A01_ART_SAU", SqlHandler, azi)
-                    inserCom.Columns.Add("TPMAG", tpmag)
-                    inserCom.Columns.Add("CDMAG", cdmag)
-                    inserCom.Columns.Add("CDART", cdart)
-                    inserCom.Columns.Add("CDFMT", cdfmt)
-                    inserCom.Columns.Add("SQLAV", -1)
-                    inserCom.Columns.Add("CDLAV", "")
+                    Dim insCommand As New Database.SqlBuilder.Insert("A01_ART_SAU", SqlHandler, azi)
+                    insCommand.Columns.Add("TPMAG", tpmag)
+                    insCommand.Columns.Add("CDMAG", cdmag)
+                    insCommand.Columns.Add("CDART", cdart)
+                    insCommand.Columns.Add("CDFMT", cdfmt)
+                    insCommand.Columns.Add("SQLAV", -1)
+                    insCommand.Columns.Add("CDLAV", "")
                     If cddet.Length > 0 Then
-                        inserCom.Columns.Add("TPDET", tpdet)
-                        inserCom.Columns.Add("CDDET", cddet)
+                        insCommand.Columns.Add("TPDET", tpdet)
+                        insCommand.Columns.Add("CDDET", cddet)
                     Else
-                        inserCom.Columns.Add("TPDET", "")
-                        inserCom.Columns.Add("CDDET", "")
+                        insCommand.Columns.Add("TPDET", "")
+                        insCommand.Columns.Add("CDDET", "")
                     End If
-                    inserCom.Columns.Add("CDUBI", cdubi)
-                    inserCom.Columns.Add("SUGIA", qta)
-                    inserCom.Execute()
+                    insCommand.Columns.Add("CDUBI", cdubi)
+                    insCommand.Columns.Add("SUGIA", qta)
+                    insCommand.Execute()
                 End If
             End Using
             Return True
