@@ -154,11 +154,11 @@ Namespace Warehouses
                         Dim spessore As Double = Convert.ToDouble(dr("Spessore").ToString)
                         Dim matCode As String = dr("Materiale").ToString
                         Dim matDesc As String = ""
-                        Dim dns As Double = 0
+                        Dim density As Double = 0
                         ' This is the format key used for lookup and creation, e.g. 1500 and 3000
                         ' give "1500X3000".
                         Dim dimensioniCommesse As String = lato & "X" & lung
-                        If Not GetMaterialInfo("", matCode, matDesc, dns) Then
+                        If Not GetMaterialInfo("", matCode, matDesc, density) Then
                             Main.Log.Warning(New Message("Material does not exist").Append("material", dr("Materiale").ToString))
                             Continue For
                         End If
@@ -176,9 +176,9 @@ Namespace Warehouses
 
                         If Not GetSheetInfo(firmCode, "", sheetCode, dimensioniCommesse, False) Then
                             ' Millimetres and kg/dm3: 1000 × 2000 × 3 × 7.85 / 1000000 = 47.1 kg.
-                            Dim area As Double = lato * lung * spessore * dns / 1000000
+                            Dim weight As Double = lato * lung * spessore * density / 1000000
                             Dim sheetDescription As String = $"{matCode}-{lato}x{lung}x{spessore}"
-                            If Not CreateSheetFormat(firmCode, sheetCode, lato, lung, dimensioniCommesse, matDesc, area, sheetDescription, WarehouseName, "") Then
+                            If Not CreateSheetFormat(firmCode, sheetCode, lato, lung, dimensioniCommesse, matDesc, weight, sheetDescription, WarehouseName, "") Then
                                 Continue For
                             End If
                         End If

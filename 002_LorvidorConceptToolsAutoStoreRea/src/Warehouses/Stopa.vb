@@ -185,7 +185,7 @@ Namespace Warehouses
                 If Me(configurationIndex, "LASTWRITE").Trim.Length > 0 Then
                     ' The value is parsed with the current culture. It must match the format that
                     ' currentDateTime.ToString writes below.
-                    lastUpdateDate = Convert.ToDateTime(Me(configurationIndex, "LASTWRITE").ToString)
+                    lastUpdateDate = Convert.ToDateTime(Me(configurationIndex, "LASTWRITE"))
                 Else
                     '  Default date in order to select all
                     lastUpdateDate = New Date(2000, 1, 1)
@@ -350,12 +350,12 @@ Namespace Warehouses
                     For Each singleAreaNode As XmlNode In node.SelectNodes("Stock")
 
                         For Each singleStockNode As XmlNode In singleAreaNode.SelectNodes("SingleStock")
-                            Dim class_article_code As String = ""
-                            Dim unit As String = ""
+                            Dim articleCode As String = ""
+                            Dim formatCode As String = ""
 
                             ' A stock whose ident number GetSheetInfo rejects is skipped entirely,
                             ' and its location is not added to the list.
-                            If GetSheetInfo(firm, singleStockNode.Attributes("StockIdentNo").Value, class_article_code, unit, True) Then
+                            If GetSheetInfo(firm, singleStockNode.Attributes("StockIdentNo").Value, articleCode, formatCode, True) Then
                                 ' The location code is PREFIX_UBI followed by the file's location.
                                 ' For example, "S" plus "A01" gives "SA01".
                                 Dim ubicazione As String = ubiPrefix & singleStockNode("StorageLocation").InnerText
@@ -370,7 +370,7 @@ Namespace Warehouses
 
                                 ' The location is added to the list even when CreateUbi returns
                                 ' False.
-                                If CreateUbi(firm, store, ubicazione, ubicazione, WarehouseName, True) Then WriteDetUbi(firm, store, ubicazione, class_article_code, qty, "M", unit, lot, "C")
+                                If CreateUbi(firm, store, ubicazione, ubicazione, WarehouseName, True) Then WriteDetUbi(firm, store, ubicazione, articleCode, qty, "M", formatCode, lot, "C")
 
                                 listMagUbicazioni.Add(ubicazione)
                                 contatore += 1
@@ -400,9 +400,8 @@ Namespace Warehouses
         ''' Shorter strings are returned unchanged, so ("ABCDEF", 4) gives "ABCD" and ("AB", 4)
         ''' gives "AB". A Nothing string throws.
         ''' </summary>
-        Private Function MaxLength(str As String, lenght As Integer) As String
-            Dim chunk = str.Substring(0, Math.Min(str.Length, lenght))
-            Return chunk
+        Private Function MaxLength(str As String, length As Integer) As String
+            Return str.Substring(0, Math.Min(str.Length, length))
         End Function
 
         Private ReadOnly Property MasterDataHeader As XDocument
