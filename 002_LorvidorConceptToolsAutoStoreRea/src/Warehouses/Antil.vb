@@ -168,8 +168,7 @@ Namespace Warehouses
                         ' If the article cannot be created, the row is skipped and its location is
                         ' not added to usedDrawer.
                         If Not ArticleExist(firmCode, sheetCode) Then
-                            If CreateArticleSheet(firmCode, sheetCode, mdsDescription, matCode, spessore, WarehouseName) Then
-                            Else
+                            If Not CreateArticleSheet(firmCode, sheetCode, mdsDescription, matCode, spessore, WarehouseName) Then
                                 Continue For
                             End If
                         End If
